@@ -127,6 +127,10 @@ Public Class SettingsWindow
         MidiOutOpen()
     End Sub
 
+    Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
+        Close()
+    End Sub
+
 #End Region
 
 End Class

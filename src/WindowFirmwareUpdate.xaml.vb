@@ -282,6 +282,10 @@ InvalidFile:
 
     End Sub
 
+    Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
+        Close()
+    End Sub
+
     ''' <summary>
     ''' Stops ticks from sending once the window closes.
     ''' </summary>
