@@ -171,9 +171,9 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub HandleMidiShort(ByVal buffer() As Byte)
-        ' Status bytes are matched whole, so only messages whose low nibble (the channel) is 0
-        ' are decoded; every other message goes to the hex display.
-        Select Case buffer(0)
+        ' The instrument's channel is taken off the status byte, as MidiOutShort adds it, so only
+        ' messages on that channel are decoded; every other message goes to the hex display.
+        Select Case buffer(0) - mySynth.MidiChannel
             Case &H80
                 Keyboard_MidiIn(buffer(1), False)
             Case &H90

@@ -34,7 +34,7 @@ Public Class SettingsWindow
             If Not MIDI.MidiInPorts(i - 1).invalidPort Then
                 cmbMidiInPorts.Items.Add(MIDI.MidiInPorts(i - 1).portName)
                 If MIDI.MidiInPorts(i - 1).portName = wdwMain.strMIDIInPort Then
-                    cmbMidiInPorts.SelectedIndex = i - 1
+                    cmbMidiInPorts.SelectedIndex = cmbMidiInPorts.Items.Count - 1
                 End If
             End If
         Next i
@@ -50,7 +50,7 @@ Public Class SettingsWindow
             If Not MIDI.MidiOutPorts(i - 1).invalidPort Then
                 cmbMidiOutPorts.Items.Add(MIDI.MidiOutPorts(i - 1).portName)
                 If MIDI.MidiOutPorts(i - 1).portName = wdwMain.strMIDIOutPort Then
-                    cmbMidiOutPorts.SelectedIndex = i - 1
+                    cmbMidiOutPorts.SelectedIndex = cmbMidiOutPorts.Items.Count - 1
                 End If
             End If
         Next i

@@ -185,16 +185,17 @@ InvalidFile:
             NoResponseCount += 1
         End If
 
-        ' The first resend comes after 20 silent ticks. Setting the counter to 50 afterwards makes
-        ' each later resend come 10 ticks apart.
+        ' Resends come after 20, 40 and 60 silent ticks; the count goes on across them, so the
+        ' update gives up past 100.
         If (NoResponseCount = 20) Or (NoResponseCount = 40) Or (NoResponseCount = 60) Then
+            Dim SilentTicks As Integer = NoResponseCount
             Debug.WriteLine("Silent Resend!")
             FirmwareUpdate.FilePosition = FirmwareUpdate.FilePosition_ResendBackup
             ' The backup is taken at the start of SendFirmwareLine, so this repeats the last line
             ' sent.
             FirmwareUpdate.CurrentLine = FirmwareUpdate.CurrentLine_ResendBackup
             SendFirmwareLine()
-            NoResponseCount = 50
+            NoResponseCount = SilentTicks
         End If
 
         If NoResponseCount > 100 Then
@@ -233,8 +234,7 @@ InvalidFile:
                 ' Cleared before sending so an earlier reply is not taken as the answer to this
                 ' line.
                 FirmwareUpdate.ResponseReceived = False
-                ' WPF clamps Value to Maximum, so CurrentLine + 1 on the last line stays in range.
-                prgProgress.Value = FirmwareUpdate.CurrentLine + 1
+                prgProgress.Value = FirmwareUpdate.CurrentLine
                 lblProgress.Content = FirmwareUpdate.CurrentLine.ToString & "/" & FirmwareUpdate.LineCountTotal.ToString
 
                 wdwMain.MidiOut(lineBytes)
