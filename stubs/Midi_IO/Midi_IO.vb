@@ -60,7 +60,7 @@ Public Class Midi_IO
     ''' A name that is not found, or a device that will not open, leaves the handle as it was.
     ''' </summary>
     Public Sub OpenMidiInPort(ByVal portName As String, ByRef handle As UInteger, ByVal index As Integer)
-        Dim device As Integer = MidiInPorts.FindIndex(Function(p) Not p.invalidPort AndAlso p.portName = portName)
+        Dim device As Integer = FindDevice(MidiInPorts, portName)
         If device < 0 Then Exit Sub
         Try
             Dim port As New MidiIn(device)
@@ -77,7 +77,7 @@ Public Class Midi_IO
     End Sub
 
     Public Sub OpenMidiOutPort(ByVal portName As String, ByRef handle As UInteger, ByVal index As Integer)
-        Dim device As Integer = MidiOutPorts.FindIndex(Function(p) Not p.invalidPort AndAlso p.portName = portName)
+        Dim device As Integer = FindDevice(MidiOutPorts, portName)
         If device < 0 Then Exit Sub
         Try
             Dim port As New MidiOut(device)
@@ -87,6 +87,10 @@ Public Class Midi_IO
         Catch ex As NAudio.MmException
         End Try
     End Sub
+
+    Private Function FindDevice(Ports As List(Of MidiPort), PortName As String) As Integer
+        Return Ports.FindIndex(Function(p) Not p.invalidPort AndAlso p.portName = PortName)
+    End Function
 
     Private Function NextHandle() As UInteger
         LastHandle += 1UI
