@@ -116,6 +116,12 @@ Public Class ModelCommon
                 wdwMain.UnregisterName(grid.Name)
             End With
         Next
+        ' Controls added with no group stand straight in gridControls; their names are released too.
+        On Error Resume Next
+        For Each ctl As Control In wdwMain.gridControls.Children.OfType(Of Control)()
+            wdwMain.UnregisterName(ctl.Name)
+        Next
+        On Error GoTo 0
         wdwMain.gridControls.Children.Clear()
 
         With wdwMain.gridModulation
@@ -598,7 +604,7 @@ Public Class ModelCommon
         End With
     End Sub
 
-    Private Function GetHardwareName(HWType As Byte) As String
+    Protected Function GetHardwareName(HWType As Byte) As String
         Dim StrHWVer As String = ""
         Select Case HWType
             Case 1

@@ -32,7 +32,7 @@ Public Class Model_Bootloader
 
     Public Sub IncomingSysex(ByVal SysexData() As Byte)
         ' Byte 5 selects the message type and byte 6 onward carries its data. Shorter arrays throw
-        ' IndexOutOfRangeException: type 1 needs 7 bytes, type 3 needs 8.
+        ' IndexOutOfRangeException: types 1 and 3 need 7 bytes.
         Select Case SysexData(5)
             Case = &H1
                 'MIDI Channel 
@@ -41,8 +41,8 @@ Public Class Model_Bootloader
                 'Settings
                 Select Case SysexData(6)
                     Case = &H0
-                        'Fixed KB range
-                        wdwMain.lblGeneralMidiCh.Content = SysexData(7) + 1
+                        'Fixed KB range: no label shows it here, so it is dumped and the channel label stays
+                        TS.ShowHexBytes_Input(SysexData, True)
                     Case Else
                         TS.ShowHexBytes_Input(SysexData, True)
                 End Select

@@ -36,7 +36,7 @@ Public Class Model_OBXa
             Case 3      'Hardware
                 Select Case SysexData(6)
                     Case 0  'Hardware version upgrade
-                        wdwMain.lblGeneralMidiCh.Content = SysexData(7) + 1
+                        wdwMain.lblGeneralHW1.Content = GetHardwareName(SysexData(7))
                     Case Else
                         TS.ShowHexBytes_Input(SysexData)
                 End Select

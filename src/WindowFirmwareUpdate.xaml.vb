@@ -67,8 +67,8 @@ Partial Public Class WindowFirmwareUpdate
             FirmwareUpdate.LineCountTotal = 0
             FirmwareUpdate.FileBytes = File.ReadAllBytes(myDialog.FileName)
 
-            'Verify File
-            If FirmwareUpdate.FileBytes(0) = &HF0 Then
+            'Verify File: a file shorter than its 9 header bytes is invalid
+            If FirmwareUpdate.FileBytes.Length > 8 AndAlso FirmwareUpdate.FileBytes(0) = &HF0 Then
                 ' Bytes 1 to 3 are a three-byte MIDI manufacturer ID (00 followed by two bytes);
                 ' all three must match.
                 If FirmwareUpdate.FileBytes(1) = &H0 Then
