@@ -177,8 +177,8 @@ Public Class ModelCommon
         Dim Height As Integer = 175
 
         With grp
-            .HorizontalAlignment = 0
-            .VerticalAlignment = 0
+            .HorizontalAlignment = HorizontalAlignment.Left
+            .VerticalAlignment = VerticalAlignment.Top
             .Margin = New Thickness(HPos, VPos, 0, 0)
             .Width = Width
             .Height = Height
@@ -221,8 +221,8 @@ Public Class ModelCommon
         For i As Integer = 0 To Count - 1
             btn(i) = New Primitives.ToggleButton
             With btn(i)
-                .HorizontalAlignment = 0
-                .VerticalAlignment = 0
+                .HorizontalAlignment = HorizontalAlignment.Left
+                .VerticalAlignment = VerticalAlignment.Top
                 ' Spreads the buttons evenly over 96 pixels below the caption, each centred in an
                 ' equal slot. With 4 buttons the slot is 24, so tops are VPos + 29, 53, 77 and
                 ' 101.
@@ -242,24 +242,24 @@ Public Class ModelCommon
 
         With Caplbl
             .Foreground = Brushes.White
-            .HorizontalAlignment = 0
-            .VerticalAlignment = 0
+            .HorizontalAlignment = HorizontalAlignment.Left
+            .VerticalAlignment = VerticalAlignment.Top
             .Margin = New Thickness(HPos - 20, VPos, 0, 0)
             .Width = 70
             .FontSize = 10
             .FontWeight = FontWeights.Bold
-            .HorizontalContentAlignment = 1
+            .HorizontalContentAlignment = HorizontalAlignment.Center
             .Content = Caption
         End With
 
         With ValueLbl
             .Foreground = Brushes.White
-            .HorizontalAlignment = 0
-            .VerticalAlignment = 0
+            .HorizontalAlignment = HorizontalAlignment.Left
+            .VerticalAlignment = VerticalAlignment.Top
             .Margin = New Thickness(HPos - 20, VPos + 125, 0, 0)
             .Width = 70
             .FontSize = 10
-            .HorizontalContentAlignment = 1
+            .HorizontalContentAlignment = HorizontalAlignment.Center
             .Content = "0"
             .Name = "lblButton" + ThisControl.ToString
             wdwMain.RegisterName(.Name, ValueLbl)
@@ -286,20 +286,20 @@ Public Class ModelCommon
 
         With Caplbl
             .Foreground = Brushes.White
-            .HorizontalAlignment = 0
-            .VerticalAlignment = 0
+            .HorizontalAlignment = HorizontalAlignment.Left
+            .VerticalAlignment = VerticalAlignment.Top
             .Margin = New Thickness(HPos - 20, VPos, 0, 0)
             .Width = 70
             .FontSize = 10
             .FontWeight = FontWeights.Bold
-            .HorizontalContentAlignment = 1
+            .HorizontalContentAlignment = HorizontalAlignment.Center
             .Content = Caption
         End With
 
         With slide
-            .Orientation = 1
-            .HorizontalAlignment = 0
-            .VerticalAlignment = 0
+            .Orientation = Orientation.Vertical
+            .HorizontalAlignment = HorizontalAlignment.Left
+            .VerticalAlignment = VerticalAlignment.Top
             .Margin = New Thickness(HPos, VPos + 25, 0, 0)
             .Height = 100
             .Width = 30
@@ -318,12 +318,12 @@ Public Class ModelCommon
 
         With ValueLbl
             .Foreground = Brushes.White
-            .HorizontalAlignment = 0
-            .VerticalAlignment = 0
+            .HorizontalAlignment = HorizontalAlignment.Left
+            .VerticalAlignment = VerticalAlignment.Top
             .Margin = New Thickness(HPos - 20, VPos + 125, 0, 0)
             .Width = 70
             .FontSize = 10
-            .HorizontalContentAlignment = 1
+            .HorizontalContentAlignment = HorizontalAlignment.Center
             .Content = "0"
             .Name = "lblSlider" + ThisControl.ToString
             wdwMain.RegisterName(.Name, ValueLbl)
@@ -351,20 +351,20 @@ Public Class ModelCommon
 
         With Caplbl
             .Foreground = Brushes.White
-            .HorizontalAlignment = 0
-            .VerticalAlignment = 0
+            .HorizontalAlignment = HorizontalAlignment.Left
+            .VerticalAlignment = VerticalAlignment.Top
             .Margin = New Thickness(HPos + 15, VPos, 0, 0)
             .Width = 70
             .FontSize = 10
             .FontWeight = FontWeights.Bold
-            .HorizontalContentAlignment = 1
+            .HorizontalContentAlignment = HorizontalAlignment.Center
             .Content = Caption
         End With
 
         With slide
-            .Orientation = 0
-            .HorizontalAlignment = 0
-            .VerticalAlignment = 0
+            .Orientation = Orientation.Horizontal
+            .HorizontalAlignment = HorizontalAlignment.Left
+            .VerticalAlignment = VerticalAlignment.Top
             .Margin = New Thickness(HPos, VPos + 35, 0, 0)
             .Height = 30
             .Width = 100
@@ -385,12 +385,12 @@ Public Class ModelCommon
 
         With ValueLbl
             .Foreground = Brushes.White
-            .HorizontalAlignment = 0
-            .VerticalAlignment = 0
+            .HorizontalAlignment = HorizontalAlignment.Left
+            .VerticalAlignment = VerticalAlignment.Top
             .Margin = New Thickness(HPos + 15, VPos + 70, 0, 0)
             .Width = 70
             .FontSize = 10
-            .HorizontalContentAlignment = 1
+            .HorizontalContentAlignment = HorizontalAlignment.Center
             .Content = "0"
             .Name = "lblSlider" + ThisControl.ToString
             wdwMain.RegisterName(.Name, ValueLbl)
@@ -407,8 +407,8 @@ Public Class ModelCommon
         Dim LED As New Shapes.Ellipse
 
         With LED
-            .HorizontalAlignment = 0
-            .VerticalAlignment = 0
+            .HorizontalAlignment = HorizontalAlignment.Left
+            .VerticalAlignment = VerticalAlignment.Top
             .Width = 12
             .Height = 12
             .Fill = Brushes.White
@@ -417,13 +417,13 @@ Public Class ModelCommon
 
         With lbl
             .Style = wdwMain.Resources("VoiceInactive")
-            .HorizontalAlignment = 0
-            .VerticalAlignment = 0
+            .HorizontalAlignment = HorizontalAlignment.Left
+            .VerticalAlignment = VerticalAlignment.Top
             .Margin = New Thickness(HPos, VPos, 0, 0)
             .Width = 70
             .FontSize = 12
             .FontWeight = FontWeights.Bold
-            .HorizontalContentAlignment = 0
+            .HorizontalContentAlignment = HorizontalAlignment.Left
             .Content = "Voice " + VoiceId.ToString
             .Name = "lblVoice" + VoiceId.ToString
             wdwMain.RegisterName(.Name, lbl)
@@ -516,8 +516,8 @@ Public Class ModelCommon
                 .Stroke = Brushes.Black
                 .StrokeThickness = 1
                 .Tag = keyNumber
-                .HorizontalAlignment = 0
-                .VerticalAlignment = 0
+                .HorizontalAlignment = HorizontalAlignment.Left
+                .VerticalAlignment = VerticalAlignment.Top
 
                 AddHandler .MouseDown, AddressOf wdwMain.Keyboard_Down
                 AddHandler .MouseUp, AddressOf wdwMain.Keyboard_Up
