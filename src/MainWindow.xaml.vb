@@ -94,7 +94,7 @@ Partial Public Class MainWindow
         ' goes out only when this handler sees a whole value.
         If (cur.Value = Math.Round(cur.Value, 0)) Then
             curLbl.Content = cur.Value
-            mysynth.OutgoingCC(cur.Name, CInt(cur.Value))
+            mySynth.OutgoingCC(cur.Name, CInt(cur.Value))
         Else
             cur.Value = Math.Round(cur.Value, 0)
         End If
@@ -105,7 +105,7 @@ Partial Public Class MainWindow
 
         cur.Value = 0
         curLbl.Content = 0
-        mysynth.OutgoingCC(cur.Name, CInt(cur.Value))
+        mySynth.OutgoingCC(cur.Name, CInt(cur.Value))
     End Sub
 
     Public Sub ButtonClick(sender As Object, e As RoutedEventArgs)
@@ -184,11 +184,11 @@ Partial Public Class MainWindow
                     Keyboard_MidiIn(buffer(1), False)
                 End If
             Case &HB0
-                mysynth.IncomingCC(buffer(1), buffer(2))
+                mySynth.IncomingCC(buffer(1), buffer(2))
             Case &HE0
                 ' Pitch bend is 14 bits, with data1 as the low 7 and data2 as the high 7; for
                 ' example, data2=64 and data1=0 gives 8192, the centre.
-                mysynth.IncomingPitch(buffer(2) * 128 + buffer(1))
+                mySynth.IncomingPitch(buffer(2) * 128 + buffer(1))
             Case Else
                 TS.ShowHexBytes_Input(buffer, True)
         End Select
@@ -199,7 +199,7 @@ Partial Public Class MainWindow
         ' dropped without a message.
         If buffer(0) = &HF0 AndAlso buffer(1) = 0 AndAlso buffer(2) = &H21 AndAlso buffer(3) = &H6A Then
             gotDeviceResponse = True
-            mysynth.IncomingSysex(buffer)
+            mySynth.IncomingSysex(buffer)
         End If
     End Sub
 
@@ -237,7 +237,7 @@ Partial Public Class MainWindow
 
     Private Sub mnuSettingsSynth_Click(sender As Object, e As RoutedEventArgs) Handles mnuSettingsSynth.Click
         ' menu item => open additional synth settings
-        mysynth.OpenSettingsWindow()
+        mySynth.OpenSettingsWindow()
     End Sub
 
     Private Sub mnuSettingsFWUpdate_Click(sender As Object, e As RoutedEventArgs) Handles mnuSettingsFWUpdate.Click
@@ -249,7 +249,7 @@ Partial Public Class MainWindow
 
     Private Sub btnRefresh_Click(sender As Object, e As RoutedEventArgs) Handles btnRefresh.Click
         ' refresh button => all UI update
-        mysynth.UpdateUI()
+        mySynth.UpdateUI()
     End Sub
 
     Public Sub Keyboard_Down(sender As Object, e As RoutedEventArgs)
