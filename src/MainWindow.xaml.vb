@@ -326,7 +326,7 @@ Partial Public Class MainWindow
 
     Public Sub MidiOutShort(MidiStatus As Byte, Data1 As Byte, Data2 As Byte)
         ' offset status id for midi channel
-        MidiOut(New Byte() {CType(MidiStatus + mySynth.MidiChannel, Byte), Data1, Data2})
+        MidiOut(New Byte() {MidiStatus + mySynth.MidiChannel, Data1, Data2})
     End Sub
 
     Public Sub MidiOut(DataBytes() As Byte)

@@ -461,8 +461,6 @@ Public Class ModelCommon
     End Sub
 
     Public Sub BuildKB(startKey As Integer, endKey As Integer, MaxSizeX As Integer, MaxSizeY As Integer)
-        Dim keyModulo As Integer = 5
-        Dim LastMargin As Integer = 0
         Dim MarginCounter As Integer = 0
         Dim ScaleFactor As Integer = 10
 
@@ -487,7 +485,6 @@ Public Class ModelCommon
         End If
 
         For keyNumber As Integer = startKey To endKey
-            Dim oBtn As New Button
             Dim oRec As New Rectangle
 
             With oRec

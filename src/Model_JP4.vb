@@ -627,9 +627,6 @@ Public Class Model_JP4
         Debug.Print("IncomingControllerDump")
 
         TS.ShowHexBytes_Input(SysexData, True)
-
-        For i As Integer = 0 To 24
-        Next
     End Sub
 
 

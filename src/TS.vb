@@ -19,7 +19,6 @@ Friend Class TS
         Dim LatencyMsg As String = ""
         Dim DispLine As String = BitConverter.ToString(buffer)
         DispLine = DispLine.Replace("-", " ")
-        DispLine = DispLine
 
         'bootloader doesn't always send back F0 00 20 17 as header
         If buffer(0) <> &HF0 Then ResponseReceived = True

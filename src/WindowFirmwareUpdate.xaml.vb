@@ -5,10 +5,10 @@ Imports System.Windows
 
 Partial Public Class WindowFirmwareUpdate
     ''' <summary>
-    ''' Assumes the first open window is the MainWindow; if another window is first, the cast
+    ''' Assumes the first open window is the MainWindow; if another window is first, the conversion
     ''' throws.
     ''' </summary>
-    Private wdwMain As MainWindow = CType(Application.Current.Windows(0), MainWindow) 'reference for access from Mainwindow
+    Private wdwMain As MainWindow = Application.Current.Windows(0) 'reference for access from Mainwindow
 
     ''' <summary>
     ''' Drives reply polling: each tick handles at most one reply from the device.
