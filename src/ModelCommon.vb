@@ -454,8 +454,8 @@ Public Class ModelCommon
             ' "Button7_2" splits to "Button7", which gives the group's value label "lblButton7".
             ' Unchecking leaves the label showing the previous caption.
             Dim ButtonArr() As String = Split(btn.Name, "_")
-            Dim ButtonCaption As String = ButtonArr(0)
-            Dim Valuelbl As Label = wdwMain.FindName("lbl" + ButtonCaption)
+            Dim BaseName As String = ButtonArr(0)
+            Dim Valuelbl As Label = wdwMain.FindName("lbl" + BaseName)
             Valuelbl.Content = btn.Content
         End If
     End Sub

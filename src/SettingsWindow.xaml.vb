@@ -44,8 +44,8 @@ Public Class SettingsWindow
 
         'MIDI Out Port
         cmbMidiOutPorts.Items.Clear()
-        Dim MidioOutPortCount As Integer = MIDI.MidiOutPorts.Count
-        For i As Integer = 1 To MidioOutPortCount
+        Dim MidiOutPortCount As Integer = MIDI.MidiOutPorts.Count
+        For i As Integer = 1 To MidiOutPortCount
             ' Check if MidiDevice is ok, or is showing Error information
             If Not MIDI.MidiOutPorts(i - 1).invalidPort Then
                 cmbMidiOutPorts.Items.Add(MIDI.MidiOutPorts(i - 1).portName)
