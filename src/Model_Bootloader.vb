@@ -34,13 +34,13 @@ Public Class Model_Bootloader
         ' Byte 5 selects the message type and byte 6 onward carries its data. Shorter arrays throw
         ' IndexOutOfRangeException: types 1 and 3 need 7 bytes.
         Select Case SysexData(5)
-            Case = &H1
+            Case &H1
                 'MIDI Channel 
                 wdwMain.lblGeneralMidiCh.Content = SysexData(6) + 1
-            Case = &H3
+            Case &H3
                 'Settings
                 Select Case SysexData(6)
-                    Case = &H0
+                    Case &H0
                         'Fixed KB range: no label shows it here, so it is dumped and the channel label stays
                         TS.ShowHexBytes_Input(SysexData, True)
                     Case Else
