@@ -26,7 +26,7 @@ Public Class Model_JP4
     Public KeyboardHighestKey As Integer = 84   'C
     REM ==============================================================================================
 
-    Public ModelID As Integer = 16
+    Public ModelID As Integer = SynthDef.Models.JP4
 
     ' Base value of all MIDI CC
     Public MidiCcBaseVal As Integer = 71

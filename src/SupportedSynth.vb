@@ -41,7 +41,7 @@ Public Class SupportedSynth
 
                 timerMidiParamFetch.Start()
 
-            Case 16 'JP-4
+            Case SynthDef.Models.JP4
                 With SynthJP4
                     .UpdateGeneralInformation()
 
@@ -101,7 +101,7 @@ Public Class SupportedSynth
 
     Public Sub OpenSettingsWindow()
         Select Case Model
-            Case 16 'JP-4
+            Case SynthDef.Models.JP4
                 ' A new modal window owned by the main window is created on every call. Other
                 ' models open nothing.
                 SynthJP4.wdwSettingsWindow = New JP4_SettingsWindow
@@ -117,7 +117,7 @@ Public Class SupportedSynth
     Public Sub IncomingCC(ByVal Param As Byte, ByVal Value As Byte)
         ' Only the JP-4 handles controllers. For other models the message is dropped silently.
         Select Case Model
-            Case 16 'JP-4
+            Case SynthDef.Models.JP4
                 SynthJP4.IncomingCC(Param, Value)
             Case 17 'OB-Xa
 
@@ -126,7 +126,7 @@ Public Class SupportedSynth
     End Sub
     Public Sub IncomingPitch(ByVal Value As Integer)
         Select Case Model
-            Case 16 'JP-4
+            Case SynthDef.Models.JP4
                 SynthJP4.IncomingPitch(Value)
             Case 17 'OB-Xa
 
@@ -136,7 +136,7 @@ Public Class SupportedSynth
 
     Public Sub OutgoingCC(ByVal ControlName As String, ByVal Value As Integer)
         Select Case Model
-            Case 16 'JP-4
+            Case SynthDef.Models.JP4
                 SynthJP4.OutgoingCC(ControlName, Value)
             Case 17 'OB-Xa
 
@@ -179,7 +179,7 @@ Public Class SupportedSynth
                         TS.ShowHexBytes_Input(SysexData)
                 End Select
 
-            Case 16 'JP-4
+            Case SynthDef.Models.JP4
                 SynthJP4.IncomingSysex(SysexData)
             Case 17 'OB-Xa
                 Debug.Print("SysexIn OBXa")

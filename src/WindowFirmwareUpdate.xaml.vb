@@ -45,7 +45,7 @@ Partial Public Class WindowFirmwareUpdate
 
         ' If the key is missing, GetValue returns Nothing, which VB's = treats as equal to "", so
         ' both cases fall back to Documents.
-        Dim filePath As String = Registry.GetValue("HKEY_CURRENT_USER\Software\PelriTra\PelriTraEditor\Settings", "LastFWFolder", "")
+        Dim filePath As String = Registry.GetValue(MainWindow.regKey, "LastFWFolder", "")
         If filePath = "" Then
             myDialog.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
         Else
@@ -89,7 +89,7 @@ Partial Public Class WindowFirmwareUpdate
                                     End If
 
                                     ' The folder is remembered only after the header check passes.
-                                    Registry.SetValue("HKEY_CURRENT_USER\Software\PelriTra\PelriTraEditor\Settings", "LastFWFolder", Path.GetDirectoryName(myDialog.FileName), RegistryValueKind.String)
+                                    Registry.SetValue(MainWindow.regKey, "LastFWFolder", Path.GetDirectoryName(myDialog.FileName), RegistryValueKind.String)
 
                                     lblFilename.Content = Path.GetFileName(myDialog.FileName)
                                     ' Bytes 7 and 8 are major and minor; for example 1 and 3 give
