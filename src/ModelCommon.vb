@@ -38,16 +38,16 @@ Public Class ModelCommon
         ' below 16, steps 3 to 5 are never sent.
         Select Case MidiParamFetchCounter
             Case 1
-                wdwMain.MidiOut({&HF0, &H0, &H21, 106, 0, &H12, &HF7})
+                wdwMain.MidiOut({&HF0, &H0, &H21, &H6A, 0, &H12, &HF7})
             Case 2
-                wdwMain.MidiOut({&HF0, &H0, &H21, 106, 1, &H12, &HF7})
+                wdwMain.MidiOut({&HF0, &H0, &H21, &H6A, 1, &H12, &HF7})
                 If wdwMain.mySynth.Model < 16 Then MidiParamFetchCounter = 5    ' If its below model 16, poly mode query is useless.
             Case 3
-                wdwMain.MidiOut({&HF0, &H0, &H21, 106, wdwMain.mySynth.Model, &H10, &HF7})
+                wdwMain.MidiOut({&HF0, &H0, &H21, &H6A, wdwMain.mySynth.Model, &H10, &HF7})
             Case 4
-                wdwMain.MidiOut({&HF0, &H0, &H21, 106, wdwMain.mySynth.Model, &H20, &HF7})
+                wdwMain.MidiOut({&HF0, &H0, &H21, &H6A, wdwMain.mySynth.Model, &H20, &HF7})
             Case 5
-                wdwMain.MidiOut({&HF0, &H0, &H21, 106, wdwMain.mySynth.Model, &H22, &HF7})
+                wdwMain.MidiOut({&HF0, &H0, &H21, &H6A, wdwMain.mySynth.Model, &H22, &HF7})
             Case 6
                 ' Cleaning up and restarting the ID Loop
                 timerMidiParamFetch.Stop()
