@@ -17,11 +17,9 @@ Public Class JP4_SettingsWindow
         ' This call is required by the designer.
         InitializeComponent()
 
-        Dim i = 0
-
         ' --------------------------------------------
         ' MIDI general MIDI Channel
-        For i = 1 To 16
+        For i As Integer = 1 To 16
             Dim CBI As New ComboBoxItem
             CBI.Content = i.ToString
             cmbMidiChannel.Items.Add(CBI)
