@@ -32,22 +32,14 @@ Public Class Model_Bootloader
 
     Public Sub IncomingSysex(ByVal SysexData() As Byte)
         ' Byte 5 selects the message type and byte 6 onward carries its data. Shorter arrays throw
-        ' IndexOutOfRangeException: types 1 and 3 need 7 bytes.
+        ' IndexOutOfRangeException: type 1 needs 7 bytes.
         Select Case SysexData(5)
             Case &H1
                 'MIDI Channel 
                 wdwMain.lblGeneralMidiCh.Content = SysexData(6) + 1
-            Case &H3
-                'Settings
-                Select Case SysexData(6)
-                    Case &H0
-                        'Fixed KB range: no label shows it here, so it is dumped and the channel label stays
-                        TS.ShowHexBytes_Input(SysexData, True)
-                    Case Else
-                        TS.ShowHexBytes_Input(SysexData, True)
-                End Select
             Case Else
-                ' Unrecognised message types are dumped as hex rather than ignored.
+                ' Settings (03), the fixed keyboard range (03 00) among them, have no label here;
+                ' they and unrecognised message types are dumped as hex rather than ignored.
                 TS.ShowHexBytes_Input(SysexData, True)
         End Select
     End Sub
